@@ -116,13 +116,14 @@ Namespace MELRADEXComServiceSetLib
 		End Sub
 
 		''' <summary>
-		''' Closes the connection. The flags are taken as callers pass them: the item has one
-		''' connection, which closes whatever they say.
+		''' Closes the connection, after which nothing is known of the service. The flags are taken as
+		''' callers pass them: the item has one connection, which closes whatever they say.
 		''' </summary>
 		Public Sub DropConnections(DropStatus As Boolean, DropCommands As Boolean, DropEvents As Boolean, TaskId As Integer)
 			m_Client?.Close()
 			m_Client = Nothing
 			_StatusConnected = False
+			_HasScheduler = False
 			_StatusClientState = CommunicationState.Closed
 			cMELRADEX.cMELRADEXLog.InsertMsg($"Task {TaskId}: connection to {DisplayName} closed", True)
 		End Sub
