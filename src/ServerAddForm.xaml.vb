@@ -1,8 +1,8 @@
 Imports System.Threading
 Imports System.Windows
-Imports SPIComConfigLib
-Imports SPIStdBaseWLib
-Imports SPIStdBaseLib
+Imports MELRADEXComConfigLib
+Imports MELRADEXStdBaseWLib
+Imports MELRADEXStdBaseLib
 Imports SPIWPFLib
 
 Friend Class ServerAddForm
@@ -19,32 +19,32 @@ Friend Class ServerAddForm
 
 	Public ReadOnly Property LabelComputerName() As String
 		Get
-			Return SPI_Msg(6901)
+			Return MELRADEX_Msg(6901)
 		End Get
 	End Property
 	Public ReadOnly Property LabelAccessName() As String
 		Get
-			Return SPI_Msg(6902)
+			Return MELRADEX_Msg(6902)
 		End Get
 	End Property
 	Public ReadOnly Property LabelDNSName() As String
 		Get
-			Return SPI_Msg(6903)
+			Return MELRADEX_Msg(6903)
 		End Get
 	End Property
 	Public ReadOnly Property LabelDNSTooltip() As String
 		Get
-			Return SPI_Msg(6904)
+			Return MELRADEX_Msg(6904)
 		End Get
 	End Property
 	Public ReadOnly Property LabelCancel() As String
 		Get
-			Return SPI_Msg(3)
+			Return MELRADEX_Msg(3)
 		End Get
 	End Property
 	Public ReadOnly Property LabelSave() As String
 		Get
-			Return SPI_Msg(6905)
+			Return MELRADEX_Msg(6905)
 		End Get
 	End Property
 
@@ -52,7 +52,7 @@ Friend Class ServerAddForm
 		Dim SPIEntry As Integer
 
 		Try
-			SPIEntry = cSPI.SPIEnter("ServerAddForm.ServerAddForm_Loaded")
+			SPIEntry = cMELRADEX.MELRADEXEnter("ServerAddForm.ServerAddForm_Loaded")
 
 			'Setup theme information
 			g_WPFThemes.SetWindowToTheme(Me)
@@ -62,19 +62,19 @@ Friend Class ServerAddForm
 			Me.DataContext = Me
 
 			Dim isEnglish = System.Threading.Thread.CurrentThread.CurrentUICulture.Name.StartsWith("en")
-			Me.Title = SPI_Msg(6906)
+			Me.Title = MELRADEX_Msg(6906)
 
-			If ServiceSet.clsSPIComConfig.ProductId = SPIBase.ProductIds.ContegoServer OrElse
-					  ServiceSet.clsSPIComConfig.ProductId = SPIBase.ProductIds.GPAutoSaveServer Then
+			If ServiceSet.clsMELRADEXComConfig.ProductId = MELRADEXBase.ProductIds.ContegoServer OrElse
+					  ServiceSet.clsMELRADEXComConfig.ProductId = MELRADEXBase.ProductIds.GPAutoSaveServer Then
 
-				If ServiceSet.clsSPIComConfig.ProductCategory = SPIBase.ProductCategories.SureSyncMFT Then
+				If ServiceSet.clsMELRADEXComConfig.ProductCategory = MELRADEXBase.ProductCategories.SureSyncMFT Then
 					lblIntro1.Text = $"Add a SureSync MFT Hub that defines jobs that synchronize with this machine. "
 				Else
-					lblIntro1.Text = SPI_Msg(6907) & SPI_Msg(6908)
+					lblIntro1.Text = MELRADEX_Msg(6907) & MELRADEX_Msg(6908)
 				End If
 			Else
 				If isEnglish = False Then
-					If cSPI.IsMFT Then
+					If cMELRADEX.IsMFT Then
 						lblIntro1.Text = $"Add only machines that are running a MFT Hub Service. " &
 										 $"These are the machines that are running your jobs and, hence, have job status available. "
 					Else
@@ -84,15 +84,15 @@ Friend Class ServerAddForm
 				End If
 			End If
 
-			lblIntro2.Text = SPI_Msg(6910) & SPI_Msg(6911) & SPI_Msg(6912)
-			lblIntro3.Text = SPI_Msg(6913) + SPI_Msg(6914)
+			lblIntro2.Text = MELRADEX_Msg(6910) & MELRADEX_Msg(6911) & MELRADEX_Msg(6912)
+			lblIntro3.Text = MELRADEX_Msg(6913) + MELRADEX_Msg(6914)
 
 			txtComputerName.Focus()
 
 		Catch ex As Exception
-			SPI_AssertNotify(ex)
+			MELRADEX_AssertNotify(ex)
 		Finally
-			cSPI.SPIExit(SPIEntry)
+			cMELRADEX.MELRADEXExit(SPIEntry)
 		End Try
 	End Sub
 
@@ -105,16 +105,16 @@ Friend Class ServerAddForm
 
 		AccessName = ""
 		Try
-			SPIEntry = cSPI.SPIEnter("ServerAddForm.AddNewServer")
+			SPIEntry = cMELRADEX.MELRADEXEnter("ServerAddForm.AddNewServer")
 
 			Me.ShowDialog()
 		Catch ex As Exception
-			SPI_AssertNotify(ex)
+			MELRADEX_AssertNotify(ex)
 		Finally
 			' Return Value
 			AddNewServer = m_ServerName
 			AccessName = m_AccessName
-			cSPI.SPIExit(SPIEntry)
+			cMELRADEX.MELRADEXExit(SPIEntry)
 		End Try
 	End Function
 
@@ -123,14 +123,14 @@ Friend Class ServerAddForm
 		Dim SPIEntry As Integer
 
 		Try
-			SPIEntry = cSPI.SPIEnter("ServerAddForm.btnSaveAdd_Click")
+			SPIEntry = cMELRADEX.MELRADEXEnter("ServerAddForm.btnSaveAdd_Click")
 
 			txtComputerName.Text = txtComputerName.Text.Trim
 			' This strips a leading UNC "\\", so "\\srv" and "srv" count as the same server in the
 			' duplicate check.
 			If txtComputerName.Text.StartsWith("\\") Then txtComputerName.Text = txtComputerName.Text.Substring(2)
 			If Len(txtComputerName.Text) = 0 Then
-				g_WPFThemes.DisplayAlert(SPI_Msg(4672), Me)
+				g_WPFThemes.DisplayAlert(MELRADEX_Msg(4672), Me)
 				Exit Sub
 			End If
 
@@ -147,19 +147,19 @@ Friend Class ServerAddForm
 			End Using
 
 			If bFound Then
-				g_WPFThemes.DisplayAlert(SPI_Msg(6272) + SPI_Msg(6273))
+				g_WPFThemes.DisplayAlert(MELRADEX_Msg(6272) + MELRADEX_Msg(6273))
 				Exit Sub
 			End If
 
 			If txtComputerName.Text.Contains(".") Then
 				' Declining leaves the dialog open for editing.
-				If g_WPFThemes.DisplayConfirm(SPI_Msg(6274) + SPI_Msg(6275) + SPI_Msg(6276), Me) = False Then Exit Sub
+				If g_WPFThemes.DisplayConfirm(MELRADEX_Msg(6274) + MELRADEX_Msg(6275) + MELRADEX_Msg(6276), Me) = False Then Exit Sub
 			End If
 
 			If Len(txtAccessName.Text) = 0 Then txtAccessName.Text = txtComputerName.Text
 			' "." and "localhost" become the real local name, so the conflict check compares
 			' against a name other computers could also hold.
-			If txtAccessName.Text = "." OrElse txtAccessName.Text.ToUpperInvariant = "LOCALHOST" Then txtAccessName.Text = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+			If txtAccessName.Text = "." OrElse txtAccessName.Text.ToUpperInvariant = "LOCALHOST" Then txtAccessName.Text = MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName
 
 			Dim bAccessNameIsValid As Boolean = False
 			Try
@@ -169,14 +169,14 @@ Friend Class ServerAddForm
 				Dim u As New Uri($"net.tcp://{txtAccessName.Text}:{80}")
 				bAccessNameIsValid = True
 			Catch ex As Exception
-				cSPI.SPI_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
+				cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
 			End Try
 			If bAccessNameIsValid = False Then
-				g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6915), txtAccessName.Text))
+				g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(6915), txtAccessName.Text))
 				Exit Sub
 			End If
 
-			Dim DBC As DBAgentConfig = ServiceSet.clsSPIComConfig.CloneConfigDataset()
+			Dim DBC As DBAgentConfig = ServiceSet.clsMELRADEXComConfig.CloneConfigDataset()
 			Dim servicesTable As DBAgentConfig.ServiceConfigsDataTable = DBC.ServiceConfigs
 			Dim agentsTable As DBAgentConfig.AgentConfigsDataTable = DBC.AgentConfigs
 
@@ -188,7 +188,7 @@ Friend Class ServerAddForm
 					  Select services.ComputerName
 			Dim existingComputerName As String = qry.FirstOrDefault
 			If Len(existingComputerName) > 0 Then
-				g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6916), txtAccessName.Text, existingComputerName))
+				g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(6916), txtAccessName.Text, existingComputerName))
 				Exit Sub
 			End If
 
@@ -198,9 +198,9 @@ Friend Class ServerAddForm
 			m_AccessName = txtAccessName.Text
 			Me.Close()
 		Catch ex As Exception
-			SPI_AssertNotify(ex, String.Empty, String.Empty)
+			MELRADEX_AssertNotify(ex, String.Empty, String.Empty)
 		Finally
-			cSPI.SPIExit(SPIEntry)
+			cMELRADEX.MELRADEXExit(SPIEntry)
 		End Try
 	End Sub
 
@@ -208,13 +208,13 @@ Friend Class ServerAddForm
 		Dim SPIEntry As Integer
 
 		Try
-			SPIEntry = cSPI.SPIEnter("ServerAddForm.btnCancelAdd_Click")
+			SPIEntry = cMELRADEX.MELRADEXEnter("ServerAddForm.btnCancelAdd_Click")
 
 			Me.Close()
 		Catch ex As Exception
-			SPI_AssertNotify(ex)
+			MELRADEX_AssertNotify(ex)
 		Finally
-			cSPI.SPIExit(SPIEntry)
+			cMELRADEX.MELRADEXExit(SPIEntry)
 		End Try
 	End Sub
 
@@ -226,13 +226,13 @@ Friend Class ServerAddForm
 		Dim SPIEntry As Integer
 
 		Try
-			SPIEntry = cSPI.SPIEnter("ServerAddForm.txtComputerName_LostFocus")
+			SPIEntry = cMELRADEX.MELRADEXEnter("ServerAddForm.txtComputerName_LostFocus")
 			' This only prefills an empty access name and never overwrites one the user typed.
 			If Len(txtAccessName.Text) = 0 Then txtAccessName.Text = txtComputerName.Text
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Me)
 		Finally
-			cSPI.SPIExit(SPIEntry)
+			cMELRADEX.MELRADEXExit(SPIEntry)
 		End Try
 	End Sub
 

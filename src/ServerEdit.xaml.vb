@@ -229,16 +229,16 @@ Partial Friend Class ServerEdit
 
 			tServiceConfig = ServiceSet.clsMELRADEXComConfig.FindOrCreateServiceConfig(MachineName.LocalMachine.ComputerName, "", MFTEnums.AgentConfig_Flags.ProbeForNewScheduler, MFTEnums.BindingTypes.NetTcp, MFTEnums.EncryptionTypes.RC4, 0, MFTEnums.Server_ServiceConfigsFlags.ContainsChanges)
 
-			Return (tServiceConfig.ConfigFlags And MFTEnums.Server_ServiceConfigsFlags.DisableAutoDiscover) <> 0
+			Return (tServiceConfig.Flags And MFTEnums.Server_ServiceConfigsFlags.DisableAutoDiscover) <> 0
 		End Get
 		Set(value As Boolean?)
 			Dim tServiceConfig As ServiceConfig
 
 			tServiceConfig = ServiceSet.clsMELRADEXComConfig.FindOrCreateServiceConfig(MachineName.LocalMachine.ComputerName, "", MFTEnums.AgentConfig_Flags.ProbeForNewScheduler, MFTEnums.BindingTypes.NetTcp, MFTEnums.EncryptionTypes.RC4, 0, MFTEnums.Server_ServiceConfigsFlags.ContainsChanges)
 			If value Then
-				tServiceConfig.ConfigFlags = tServiceConfig.ConfigFlags Or MFTEnums.Server_ServiceConfigsFlags.DisableAutoDiscover
+				tServiceConfig.Flags = tServiceConfig.Flags Or MFTEnums.Server_ServiceConfigsFlags.DisableAutoDiscover
 			Else
-				tServiceConfig.ConfigFlags = tServiceConfig.ConfigFlags And (Not MFTEnums.Server_ServiceConfigsFlags.DisableAutoDiscover)
+				tServiceConfig.Flags = tServiceConfig.Flags And (Not MFTEnums.Server_ServiceConfigsFlags.DisableAutoDiscover)
 			End If
 
 			SetButtonStates()
@@ -740,7 +740,7 @@ Partial Friend Class ServerEdit
 		Dim tForm As ServerAddForm
 		Dim tComputerName As String
 		Dim tAccessName As String
-		Dim tScheduler As SchedulerServiceItem
+		Dim tScheduler As ComServiceItem
 
 		Try
 			tFunctEntered = cMELRADEX.MELRADEXEnter(ModuleName & "." & cFunctName)
