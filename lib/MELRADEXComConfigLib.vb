@@ -116,7 +116,7 @@ Namespace MELRADEXComConfigLib
 
 		''' <summary>The port that a connection with port 0 uses.</summary>
 		Public Const DefaultPort As Integer = 8733
-		Public Const DefaultTimeoutSeconds As Integer = 30
+		Friend Const DefaultTimeoutSeconds As Integer = 30
 
 		''' <summary>How a machine's service runs, as the service reports it.</summary>
 		<Flags>
