@@ -263,7 +263,8 @@ Partial Friend Class ServerEdit
 			If Me.m_TestConnectionThread IsNot Nothing Then
 				Me.m_TestConnectionThread.CancelAsync()
 				Do While Me.m_TestConnectionThread.IsBusy
-					System.Threading.Thread.Sleep(250)
+					'the worker's completion is posted to this thread, so let the dispatcher run it while waiting
+					Me.Dispatcher.Invoke(Sub() System.Threading.Thread.Sleep(250), System.Windows.Threading.DispatcherPriority.Background)
 				Loop
 				Me.m_TestConnectionThread = Nothing
 			End If
@@ -325,7 +326,7 @@ Partial Friend Class ServerEdit
 					tTopicID = "1048"
 				End If
 				Environment.CurrentDirectory = cMELRADEX.MELRADEX_GetDirFromPath(g_ClientConfig.HelpNameSpace)
-				Call System.Windows.Forms.Help.ShowHelp(New System.Windows.Forms.Form, g_ClientConfig.HelpNameSpace, System.Windows.Forms.HelpNavigator.TopicId, tTopicID)
+				Call System.Windows.Forms.Help.ShowHelp(Nothing, g_ClientConfig.HelpNameSpace, System.Windows.Forms.HelpNavigator.TopicId, tTopicID)
 			End If
 
 		Catch tEx As Exception
@@ -553,7 +554,7 @@ Partial Friend Class ServerEdit
 				End If
 
 				'shorten localhost to the name of the machine
-				If tConfig.AccessName = "." OrElse tConfig.AccessName = "LOCALHOST" Then
+				If tConfig.AccessName = "." OrElse tConfig.AccessName.ToUpperInvariant = "LOCALHOST" Then
 					tConfig.AccessName = MachineName.LocalMachine.ComputerName
 				End If
 
