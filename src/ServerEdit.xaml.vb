@@ -750,16 +750,16 @@ Partial Friend Class ServerEdit
 			tForm = New ServerAddForm
 			tForm.Owner = Me
 			tForm.Icon = Me.Icon
-			tComputerName = ""
-			tAccessName = tForm.AddNewServer(tComputerName)
-			If Len(tAccessName) = 0 Then Exit Sub
+			tAccessName = ""
+			tComputerName = tForm.AddNewServer(tAccessName)
+			If Len(tComputerName) = 0 Then Exit Sub
 
 			'just connecting to existing machine
-			Dim tConfig As ServiceConfig = ServiceSet.clsMELRADEXComConfig.FindOrCreateServiceConfig(tAccessName, tComputerName, MFTEnums.AgentConfig_Flags.ProbeForNewScheduler, MFTEnums.BindingTypes.NetTcp, MFTEnums.EncryptionTypes.RC4, 0, MFTEnums.Server_ServiceConfigsFlags.ContainsChanges Or MFTEnums.Server_ServiceConfigsFlags.NeedsRefresh Or MFTEnums.Server_ServiceConfigsFlags.ClientMFTUserDefaulted)
+			Dim tConfig As ServiceConfig = ServiceSet.clsMELRADEXComConfig.FindOrCreateServiceConfig(tComputerName, tAccessName, MFTEnums.AgentConfig_Flags.ProbeForNewScheduler, MFTEnums.BindingTypes.NetTcp, MFTEnums.EncryptionTypes.RC4, 0, MFTEnums.Server_ServiceConfigsFlags.ContainsChanges Or MFTEnums.Server_ServiceConfigsFlags.NeedsRefresh Or MFTEnums.Server_ServiceConfigsFlags.ClientMFTUserDefaulted)
 
 			tConfig.Flags = tConfig.Flags Or MFTEnums.Server_ServiceConfigsFlags.NeedsRefresh Or MFTEnums.Server_ServiceConfigsFlags.ContainsChanges
 			tConfig.Flags = tConfig.Flags Or MFTEnums.Server_ServiceConfigsFlags.ClientMFTUserDefaulted
-			tScheduler = ServiceSet.FindOrCreateServiceItem(tAccessName, tComputerName, MFTEnums.AgentConfig_Flags.ProbeForNewScheduler)
+			tScheduler = ServiceSet.FindOrCreateServiceItem(tComputerName, tAccessName, MFTEnums.AgentConfig_Flags.ProbeForNewScheduler)
 			'reselect our listing
 			g_ClientConfig.LoadServersList()
 			For tIndex As Integer = 0 To Me.comboMachineName.Items.Count - 1
