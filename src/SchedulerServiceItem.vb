@@ -48,7 +48,7 @@ Public Class SchedulerServiceItem
     ''' <summary>
     ''' Time stamp of when the service will next attempt to reconnect for scheduler server services
     ''' </summary>
-    Public Property NextConnectionAttempt As Date = CDate(MELRADEXBase.DBDateZero)
+    Public Property NextConnectionAttempt As Date = MELRADEXBase.DBDateZero
 
 #Region "Licensed Property with OnPropertyChanged Setters"
     Public Property Licensed As Boolean

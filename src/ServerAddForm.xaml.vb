@@ -166,7 +166,7 @@ Friend Class ServerAddForm
 				' Building a URI is the access-name check: a host that cannot form a valid net.tcp
 				' address throws, and the alert below reports it. Port 80 is only there to make
 				' the URI complete.
-				Dim u As New Uri($"net.tcp://{txtAccessName.Text}:{80}")
+				Dim u As New Uri($"net.tcp://{txtAccessName.Text}:80")
 				bAccessNameIsValid = True
 			Catch ex As Exception
 				cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")

@@ -578,7 +578,7 @@ Partial Friend Class ServerEdit
 					End If
 					'turn off the probe for a new scheduler
 					tConfig.Flags = tConfig.Flags And (Not (MFTEnums.AgentConfig_Flags.ProbeForNewScheduler Or MFTEnums.AgentConfig_Flags.ProbePending))
-					CType(Me.comboMachineName.SelectedItem, SchedulerServiceItem).ServiceConfig.Flags = CType(Me.comboMachineName.SelectedItem, SchedulerServiceItem).ServiceConfig.Flags Or MFTEnums.Server_ServiceConfigsFlags.NeedsRefresh
+					tServerItem.ServiceConfig.Flags = tServerItem.ServiceConfig.Flags Or MFTEnums.Server_ServiceConfigsFlags.NeedsRefresh
 					ServiceSet.clsMELRADEXComConfig.WriteXMLDatabase()
 					'reload the com configuration
 					If tServerItem.ComService IsNot Nothing Then
